@@ -86,6 +86,7 @@ Class KesiPrint
 
         If PrintDlg.ShowDialog = DialogResult.OK Then
             PrintDoc.PrinterSettings = PrintDlg.PrinterSettings
+            PrintDoc.PrintController = New System.Drawing.Printing.StandardPrintController
             Try
                 PrintDoc.Print()
 
@@ -592,6 +593,7 @@ err_:
         PrintDoc.PrinterSettings.FromPage = Convert.ToInt32(TextBoxPageNum.Text)
         PrintDoc.PrinterSettings.ToPage = Convert.ToInt32(TextBoxPageNum.Text)
 
+        PrintDoc.PrintController = New System.Drawing.Printing.StandardPrintController
         PrintPreviewControl1.Document = Nothing
         PrintPreviewControl1.Document = PrintDoc
 
@@ -761,6 +763,7 @@ err_:
                 If (passwordStr2.Length = 0) Or (Tag3.Length = 0) Then
                     MsgBox("Unable to open Protected KES Document")
                     Application.Exit()
+                    Exit Sub
                 End If
                 iLen = copyProtection.Length
                 For iCtr = 0 To iLen - 1
