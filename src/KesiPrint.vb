@@ -337,6 +337,8 @@ Class KesiPrint
                         End If
                     End If
                 End If
+                ' libgdiplus drops the alpha of the colour matrix for an image without an alpha channel
+                pageImage = New Bitmap(pageImage)
                 e.Graphics.DrawImage(pageImage, e.PageBounds, 0, 0, pageImage.Width, pageImage.Height, GraphicsUnit.Pixel, imageAttributes)
 
                 Dim highlights = kesipage.Highlights
@@ -689,7 +691,7 @@ err_:
         End If
         Dim result As String()
 
-        result = Split(glb_FileName, "\")
+        result = Split(glb_FileName, System.IO.Path.DirectorySeparatorChar)
 
         OpeningSuccessful = False
         startUpDir = Application.StartupPath
