@@ -23,8 +23,9 @@ Public Class Desk
         Program = Process.Start(info)
     End Sub
 
+    ' True when the program ended by itself, and not by an exception.
     Public Function Ended() As Boolean
-        Return Program.WaitForExit(15000)
+        Return Program.WaitForExit(15000) AndAlso Program.ExitCode = 0
     End Function
 
     Public Shared Function Run(ByVal tool As String, ByVal args As String) As String
@@ -112,8 +113,8 @@ Public Class Desk
         Return file
     End Function
 
-    Public Shared Function Page(ByVal colour As Color, Optional ByVal inner As String = "", Optional ByVal width As Integer = 850, Optional ByVal height As Integer = 1100) As String
-        Return "<Page><TextPicture>" & Convert.ToBase64String(Picture(colour, width, height, ImageFormat.Png)) & "</TextPicture>" & inner & "</Page>"
+    Public Shared Function Page(ByVal colour As Color, Optional ByVal inner As String = "") As String
+        Return "<Page><TextPicture>" & Convert.ToBase64String(Picture(colour, 850, 1100, ImageFormat.Png)) & "</TextPicture>" & inner & "</Page>"
     End Function
 
     Public Shared Function Picture(ByVal colour As Color, ByVal width As Integer, ByVal height As Integer, ByVal format As ImageFormat) As Byte()
@@ -152,10 +153,6 @@ Public Class Shot
             Pixels(i Mod image.Width, i \ image.Width) = Color.FromArgb(values(i))
         Next
     End Sub
-
-    Public Function At(ByVal x As Integer, ByVal y As Integer) As Color
-        Return Pixels(x, y)
-    End Function
 
     Public Function Count(ByVal fits As Func(Of Color, Boolean), Optional ByVal area As Rectangle = Nothing) As Integer
         If area.IsEmpty Then
