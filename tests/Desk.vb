@@ -91,12 +91,13 @@ Public Class Desk
         Run("xdotool", "type --window " & window & " " & text)
     End Sub
 
-    ' The text of the message box of that title (Ctrl+C copies it), after which the box is closed.
-    Public Function Message(ByVal title As String) As String
+    ' The text of the program's last message box, of that title (Ctrl+C copies it); once it is closed the program ends.
+    Public Function Farewell(ByVal title As String) As String
         Dim box As String = Window("^" & title & "$")
         Keys(box, "ctrl+c")
         Dim text As String = Run("xclip", "-o -selection clipboard")
         Keys(box, "Return")
+        Assert.True(Ended())
         Return text
     End Function
 

@@ -3,19 +3,18 @@ Imports System.Threading
 ' Opening documents that are locked, protected, password-protected, read-only or secure, printing and resizing.
 Public Class OpeningTests
 
-    Private Shared Function Refusal(ByVal attributes As String, ByVal title As String) As String
+    Private Shared Function Refusal(ByVal attributes As String) As String
         Using desk As New Desk
             desk.Start(desk.Document("doc.kes", attributes, "<Page/>"))
-            Refusal = desk.Message(title)
-            Assert.True(desk.Ended())
+            Return desk.Farewell("PrintKes")
         End Using
     End Function
 
     <Fact>
     Public Sub RefusesLockedAndProtectedDocuments()
-        Assert.Contains("Unable to open locked KES Document", Refusal("Tag=""LockOut=5""", "PrintKes"))
-        Assert.Contains("Unable to open Protected KES Document", Refusal("Tag=""CopyProtectionLight=abc;LockOut=1;CountTag=5""", "PrintKes"))
-        Assert.Contains("Unable to open Protected KES Document", Refusal("Tag=""CopyProtectionLight=abc;LockOut=1""", "PrintKes"))
+        Assert.Contains("Unable to open locked KES Document", Refusal("Tag=""LockOut=5"""))
+        Assert.Contains("Unable to open Protected KES Document", Refusal("Tag=""CopyProtectionLight=abc;LockOut=1;CountTag=5"""))
+        Assert.Contains("Unable to open Protected KES Document", Refusal("Tag=""CopyProtectionLight=abc;LockOut=1"""))
         Using desk As New Desk
             ' 245 = (a Xor 1) + (b Xor 1) + (c Xor 1), by their character codes
             desk.Start(desk.Document("counted.kes", "Tag=""CopyProtectionLight=abc;LockOut=1;CountTag=245""", "<Page/>"))
@@ -45,8 +44,7 @@ Public Class OpeningTests
             ' asked once for the file, once more for its copy in temp\file.kes
             desk.Keys(desk.Window("^Password$"), "Escape")
             desk.Keys(desk.Window("^Password$"), "Escape")
-            Assert.Contains("Unable to open the kes file.", desk.Message("Print KES"))
-            Assert.True(desk.Ended())
+            Assert.Contains("Unable to open the kes file.", desk.Farewell("Print KES"))
         End Using
     End Sub
 
@@ -69,8 +67,7 @@ Public Class OpeningTests
             Dim broken As String = Path.Combine(desk.Folder, "broken.kes")
             File.WriteAllText(broken, "not a KES document")
             desk.Start(broken)
-            Assert.Contains("Unable to open the kes file.", desk.Message("Print KES"))
-            Assert.True(desk.Ended())
+            Assert.Contains("Unable to open the kes file.", desk.Farewell("Print KES"))
         End Using
     End Sub
 
@@ -78,8 +75,7 @@ Public Class OpeningTests
     Public Sub RefusesSecureFilesThroughTheProtectionLibrary()
         Using desk As New Desk
             desk.Start(desk.Document("doc.sek", "", Desk.Page(Color.Red)))
-            Assert.Contains("Unable to open the sek file.", desk.Message("Print KES"))
-            Assert.True(desk.Ended())
+            Assert.Contains("Unable to open the sek file.", desk.Farewell("Print KES"))
         End Using
     End Sub
 
