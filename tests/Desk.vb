@@ -61,15 +61,19 @@ Public Class Desk
         Return id
     End Function
 
-    ' x, y (within its parent), width and height of the window of that name.
+    ' The line of xwininfo for the window of that name: width, height, x and y within its parent, x and y on the screen.
+    Private Shared Function Geometry(ByVal name As String) As GroupCollection
+        Return Regex.Match(Run("xwininfo", "-root -tree"), """" & Regex.Escape(name) & """: \(\)\s+(\d+)x(\d+)\+(-?\d+)\+(-?\d+)\s+\+(-?\d+)\+(-?\d+)").Groups
+    End Function
+
     Public Shared Function Place(ByVal name As String) As Rectangle
-        Dim found As Match = Regex.Match(Run("xwininfo", "-root -tree"), """" & Regex.Escape(name) & """: \(\)\s+(\d+)x(\d+)\+(-?\d+)\+(-?\d+)\s+\+(-?\d+)\+(-?\d+)")
-        Return New Rectangle(CInt(found.Groups(3).Value), CInt(found.Groups(4).Value), CInt(found.Groups(1).Value), CInt(found.Groups(2).Value))
+        Dim found As GroupCollection = Geometry(name)
+        Return New Rectangle(CInt(found(3).Value), CInt(found(4).Value), CInt(found(1).Value), CInt(found(2).Value))
     End Function
 
     Public Shared Function ScreenPlace(ByVal name As String) As Point
-        Dim found As Match = Regex.Match(Run("xwininfo", "-root -tree"), """" & Regex.Escape(name) & """: \(\).*\+(-?\d+)\+(-?\d+)\s*$", RegexOptions.Multiline)
-        Return New Point(CInt(found.Groups(1).Value), CInt(found.Groups(2).Value))
+        Dim found As GroupCollection = Geometry(name)
+        Return New Point(CInt(found(5).Value), CInt(found(6).Value))
     End Function
 
     Public Sub ClickAt(ByVal x As Integer, ByVal y As Integer)
