@@ -202,6 +202,7 @@ Class KesiPrint
                     If kesipage.ContainsTextPicture Then
                         On Error Resume Next
                         TextImageFileName = kesipage.CopyTextPictureFromPage
+                        On Error GoTo 0
                         If TextImageFileName.Length Then
 
                             pageImage = Bitmap.FromFile(TextImageFileName)
@@ -338,7 +339,9 @@ Class KesiPrint
                     End If
                 End If
                 ' libgdiplus drops the alpha of the colour matrix for an image without an alpha channel
-                pageImage = New Bitmap(pageImage)
+                Dim pictureImage As System.Drawing.Image = pageImage
+                pageImage = New Bitmap(pictureImage)
+                pictureImage.Dispose()
                 e.Graphics.DrawImage(pageImage, e.PageBounds, 0, 0, pageImage.Width, pageImage.Height, GraphicsUnit.Pixel, imageAttributes)
 
                 Dim highlights = kesipage.Highlights
@@ -360,6 +363,7 @@ Class KesiPrint
                     printstring = "Print protected document. Print protected document. Print protected document. Print protected document. Print protected document. Print protected document."
                     e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, 10)
                     e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, e.PageBounds.Height - 35)
+                    nopritingFont.Dispose()
 
 
                 End If
@@ -414,6 +418,8 @@ Class KesiPrint
                                 result = result.Replace(vbCr, vbCrLf)
 
                                 e.Graphics.DrawString(result, fnt, glb_StickyNoteForeColor, rectF1, drawFormat)
+                                fnt.Dispose()
+                                drawFormat.Dispose()
                             Else
                                 Dim ihelp As Integer
                                 ihelp = 0
@@ -433,6 +439,8 @@ Class KesiPrint
                                 result = result.Replace(vbCr, vbCrLf)
 
                                 e.Graphics.DrawString(result, fnt, glb_TextNoteForeColor, rect, drawFormat)
+                                fnt.Dispose()
+                                drawFormat.Dispose()
 
                             End If
                             ColorInt = kesihighlight.TagType
@@ -444,6 +452,7 @@ Class KesiPrint
                         End If
                     End If
                 Next
+                pageImage.Dispose()
 
             Else
                 Dim iTemp As Integer
@@ -454,9 +463,11 @@ Class KesiPrint
                 printstring = "No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. "
                 e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, 10)
                 e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, e.PageBounds.Height - 35)
+                nopritingFont.Dispose()
 
 
             End If
+            imageAttributes.Dispose()
 
             If iPageNum < PrintDoc.PrinterSettings.ToPage Then
                 e.HasMorePages = True
@@ -587,6 +598,7 @@ err_:
         End If
 
         Me.Controls.Remove(PrintPreviewControl1)
+        PrintPreviewControl1.Dispose()
         PrintPreviewControl1 = Nothing
         PrintPreviewControl1 = New PrintPreviewControl
         PrintPreviewControl1.Name = "PrintPreviewControl1"
@@ -646,13 +658,15 @@ err_:
     End Sub
 
 
-    Private Sub KesiPrint_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Leave
-        OrgKESIFile.Close()
-        OrgKESIFile = Nothing
+    Private Sub KesiPrint_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.FormClosed
+        If Not OrgKESIFile Is Nothing Then
+            OrgKESIFile.Close()
+            OrgKESIFile = Nothing
+        End If
 
         Dim sTemp As String
         sTemp = Application.StartupPath
-        sTemp.TrimEnd(New [Char]() {CType("\", [Char])})
+        sTemp = sTemp.TrimEnd(New [Char]() {CType("\", [Char])})
         sTemp = sTemp & "\temp\file.kes"
         System.IO.File.Delete(sTemp)
     End Sub
@@ -695,7 +709,7 @@ err_:
 
         OpeningSuccessful = False
         startUpDir = Application.StartupPath
-        startUpDir.TrimEnd(New [Char]() {CType("\", [Char])})
+        startUpDir = startUpDir.TrimEnd(New [Char]() {CType("\", [Char])})
         Dim okesfile As String = startUpDir + "\temp\file.kes"
 
 
@@ -703,8 +717,8 @@ err_:
 
         Dim sekfilename As String
         If glb_FileName.Substring(glb_FileName.Length - 3, 3).ToLower = "sek" Then
-            sekfilename = System.IO.Path.GetTempFileName()
-            If OpenProtectedKES(System.Text.Encoding.UTF8.GetBytes(glb_FileName), System.Text.Encoding.UTF8.GetBytes(sekfilename), Me.Handle) = &H1 Then
+            sekfilename = okesfile
+            If OpenProtectedKES(System.Text.Encoding.UTF8.GetBytes(glb_FileName & vbNullChar), System.Text.Encoding.UTF8.GetBytes(sekfilename & vbNullChar), Me.Handle) = &H1 Then
                 glb_FileName = sekfilename
                 OpeningSuccessful = True
             Else
@@ -888,6 +902,7 @@ err_:
                 If pageImage.Width > pageImage.Height Then
                     glb_PageSettings = True
                 End If
+                pageImage.Dispose()
 err_:
             End If
             OrgKESIFile = TempKESI
