@@ -26,11 +26,11 @@ Partial Class KesiPrint
         Me.PageSetupDlg = New System.Windows.Forms.PageSetupDialog
         Me.PrintDoc = New System.Drawing.Printing.PrintDocument
         Me.PrintPreviewDlg = New System.Windows.Forms.PrintPreviewDialog
-        Me.Button3 = New System.Windows.Forms.Button
+        Me.ButtonPrint = New System.Windows.Forms.Button
         Me.OpenFileDlg = New System.Windows.Forms.OpenFileDialog
         Me.PrintDlg = New System.Windows.Forms.PrintDialog
-        Me.Button2 = New System.Windows.Forms.Button
-        Me.Button4 = New System.Windows.Forms.Button
+        Me.ButtonPrevious = New System.Windows.Forms.Button
+        Me.ButtonNext = New System.Windows.Forms.Button
         Me.LblCurrPage = New System.Windows.Forms.Label
         Me.TextBoxPageNum = New System.Windows.Forms.TextBox
         Me.Tim = New System.Windows.Forms.Timer(Me.components)
@@ -54,15 +54,15 @@ Partial Class KesiPrint
         Me.PrintPreviewDlg.Name = "PrintPreviewDlg"
         Me.PrintPreviewDlg.Visible = False
         '
-        'Button3
+        'ButtonPrint
         '
-        Me.Button3.BackColor = System.Drawing.SystemColors.ButtonFace
-        Me.Button3.Location = New System.Drawing.Point(0, 1)
-        Me.Button3.Name = "Button3"
-        Me.Button3.Size = New System.Drawing.Size(55, 41)
-        Me.Button3.TabIndex = 5
-        Me.Button3.Text = "&Print..."
-        Me.Button3.UseVisualStyleBackColor = False
+        Me.ButtonPrint.BackColor = System.Drawing.SystemColors.ButtonFace
+        Me.ButtonPrint.Location = New System.Drawing.Point(0, 1)
+        Me.ButtonPrint.Name = "ButtonPrint"
+        Me.ButtonPrint.Size = New System.Drawing.Size(55, 41)
+        Me.ButtonPrint.TabIndex = 5
+        Me.ButtonPrint.Text = "&Print..."
+        Me.ButtonPrint.UseVisualStyleBackColor = False
         '
         'OpenFileDlg
         '
@@ -72,25 +72,25 @@ Partial Class KesiPrint
         '
         Me.PrintDlg.UseEXDialog = True
         '
-        'Button2
+        'ButtonPrevious
         '
-        Me.Button2.BackColor = System.Drawing.SystemColors.ButtonFace
-        Me.Button2.Location = New System.Drawing.Point(219, 532)
-        Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(55, 39)
-        Me.Button2.TabIndex = 6
-        Me.Button2.Text = "<<"
-        Me.Button2.UseVisualStyleBackColor = False
+        Me.ButtonPrevious.BackColor = System.Drawing.SystemColors.ButtonFace
+        Me.ButtonPrevious.Location = New System.Drawing.Point(219, 532)
+        Me.ButtonPrevious.Name = "ButtonPrevious"
+        Me.ButtonPrevious.Size = New System.Drawing.Size(55, 39)
+        Me.ButtonPrevious.TabIndex = 6
+        Me.ButtonPrevious.Text = "<<"
+        Me.ButtonPrevious.UseVisualStyleBackColor = False
         '
-        'Button4
+        'ButtonNext
         '
-        Me.Button4.BackColor = System.Drawing.SystemColors.ButtonFace
-        Me.Button4.Location = New System.Drawing.Point(348, 532)
-        Me.Button4.Name = "Button4"
-        Me.Button4.Size = New System.Drawing.Size(55, 39)
-        Me.Button4.TabIndex = 7
-        Me.Button4.Text = ">>"
-        Me.Button4.UseVisualStyleBackColor = False
+        Me.ButtonNext.BackColor = System.Drawing.SystemColors.ButtonFace
+        Me.ButtonNext.Location = New System.Drawing.Point(348, 532)
+        Me.ButtonNext.Name = "ButtonNext"
+        Me.ButtonNext.Size = New System.Drawing.Size(55, 39)
+        Me.ButtonNext.TabIndex = 7
+        Me.ButtonNext.Text = ">>"
+        Me.ButtonNext.UseVisualStyleBackColor = False
         '
         'LblCurrPage
         '
@@ -133,9 +133,9 @@ Partial Class KesiPrint
         Me.Controls.Add(Me.PageManager)
         Me.Controls.Add(Me.TextBoxPageNum)
         Me.Controls.Add(Me.LblCurrPage)
-        Me.Controls.Add(Me.Button4)
-        Me.Controls.Add(Me.Button2)
-        Me.Controls.Add(Me.Button3)
+        Me.Controls.Add(Me.ButtonNext)
+        Me.Controls.Add(Me.ButtonPrevious)
+        Me.Controls.Add(Me.ButtonPrint)
         Me.Cursor = System.Windows.Forms.Cursors.Default
         Me.Icon = My.Resources.Resources.AppIcon
         Me.KeyPreview = True
@@ -153,11 +153,11 @@ Partial Class KesiPrint
     Friend WithEvents PageSetupDlg As System.Windows.Forms.PageSetupDialog
     Friend WithEvents PrintDoc As System.Drawing.Printing.PrintDocument
     Friend WithEvents PrintPreviewDlg As System.Windows.Forms.PrintPreviewDialog
-    Friend WithEvents Button3 As System.Windows.Forms.Button
+    Friend WithEvents ButtonPrint As System.Windows.Forms.Button
     Friend WithEvents OpenFileDlg As System.Windows.Forms.OpenFileDialog
     Friend WithEvents PrintDlg As System.Windows.Forms.PrintDialog
-    Friend WithEvents Button2 As System.Windows.Forms.Button
-    Friend WithEvents Button4 As System.Windows.Forms.Button
+    Friend WithEvents ButtonPrevious As System.Windows.Forms.Button
+    Friend WithEvents ButtonNext As System.Windows.Forms.Button
     Friend WithEvents LblCurrPage As System.Windows.Forms.Label
     Friend WithEvents TextBoxPageNum As System.Windows.Forms.TextBox
     Friend WithEvents Tim As System.Windows.Forms.Timer

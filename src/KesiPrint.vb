@@ -78,7 +78,7 @@ Class KesiPrint
     End Function
 
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+    Private Sub ButtonPrint_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonPrint.Click
 
         PrintDlg.AllowPrintToFile = False
         PrintDlg.AllowSelection = False
@@ -96,7 +96,7 @@ Class KesiPrint
         End If
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ShowPreviewDialog(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
         PrintPreviewDlg.Document = PrintDoc
         PrintPreviewDlg.ShowDialog()
@@ -535,12 +535,12 @@ err_:
 
     Private Sub KesiPrint_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
 
-        Button3.Left = 5
-        Button3.Top = 5
-        Button4.Left = Me.ClientRectangle.Width / 2 + 50
-        Button4.Top = Me.ClientRectangle.Height - Button4.Height
-        Button2.Left = Me.ClientRectangle.Width / 2 - 50 - Button2.Width
-        Button2.Top = Me.ClientRectangle.Height - Button2.Height
+        ButtonPrint.Left = 5
+        ButtonPrint.Top = 5
+        ButtonNext.Left = Me.ClientRectangle.Width / 2 + 50
+        ButtonNext.Top = Me.ClientRectangle.Height - ButtonNext.Height
+        ButtonPrevious.Left = Me.ClientRectangle.Width / 2 - 50 - ButtonPrevious.Width
+        ButtonPrevious.Top = Me.ClientRectangle.Height - ButtonPrevious.Height
 
         LblCurrPage.Top = Me.ClientRectangle.Height - LblCurrPage.Height
         LblCurrPage.Left = Me.ClientRectangle.Width / 2
@@ -554,12 +554,12 @@ err_:
 
     End Sub
 
-    Private Sub Button2_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+    Private Sub ButtonPrevious_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonPrevious.Click
         TextBoxPageNum.Text = Convert.ToInt32(TextBoxPageNum.Text) - 1
         UpdatePage()
     End Sub
 
-    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
+    Private Sub ButtonNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonNext.Click
         TextBoxPageNum.Text = Convert.ToInt32(TextBoxPageNum.Text) + 1
         UpdatePage()
     End Sub
@@ -918,10 +918,10 @@ err_:
             Me.Text = "Print-KES (v5.0) - [" & result(result.Length - 1) & "]"
             PrintPreviewControl1.UseAntiAlias = False
 
-            Button2.TabIndex = 2
-            Button3.TabIndex = 1
+            ButtonPrevious.TabIndex = 2
+            ButtonPrint.TabIndex = 1
             TextBoxPageNum.TabIndex = 3
-            Button4.TabIndex = 4
+            ButtonNext.TabIndex = 4
 
 
             Me.Controls.Add(PrintPreviewControl1)
