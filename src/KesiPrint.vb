@@ -11,7 +11,7 @@ Class KesiPrint
     Declare Function OpenProtectedKES Lib "Sekurity.dll" (ByVal SEKFilename() As Byte, ByVal KESFilename() As Byte, ByVal Window As Long) As Byte
     Public Declare Function SaveProtectedKES Lib "Sekurity.dll" (ByVal OrgSEKFilename As String, ByVal NewSEKFilename As String, ByVal KESFilename As String) As Boolean
 
-    Dim glb_PageSettings As Boolean = False  'lOGICAL False is PORTRAIT
+    Dim glb_Landscape As Boolean = False
     Dim glb_Teller As Integer = 0
 
     Dim glb_FileName As String
@@ -518,7 +518,7 @@ err_:
     End Function
 
     Private Sub PrintDoc_QueryPageSettings(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.QueryPageSettingsEventArgs) Handles PrintDoc.QueryPageSettings
-        e.PageSettings.Landscape = glb_PageSettings
+        e.PageSettings.Landscape = glb_Landscape
     End Sub
 
     Private Sub KesiPrint_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
@@ -658,7 +658,7 @@ err_:
     End Sub
 
 
-    Private Sub KesiPrint_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.FormClosed
+    Private Sub KesiPrint_FormClosed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.FormClosed
         If Not OrgKESIFile Is Nothing Then
             OrgKESIFile.Close()
             OrgKESIFile = Nothing
@@ -888,7 +888,7 @@ err_:
             kesipages = kesisection.Pages
             Dim pagenumInDoc As Integer
             pagenumInDoc = kesipages.Count
-            glb_PageSettings = False
+            glb_Landscape = False
             kesipage = kesipages.Item(kesipages.Count - 1)
             If kesipage Is Nothing Then
                 kesipage = kesipages.Item(1)
@@ -900,7 +900,7 @@ err_:
                 Dim pageImage As System.Drawing.Image
                 pageImage = Bitmap.FromFile(TextImageFileName)
                 If pageImage.Width > pageImage.Height Then
-                    glb_PageSettings = True
+                    glb_Landscape = True
                 End If
                 pageImage.Dispose()
 err_:
