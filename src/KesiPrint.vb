@@ -348,7 +348,7 @@ Class KesiPrint
 
                 Dim iTemp As Integer
                 Dim i1 As Integer
-                Dim ihightlightCnt As Integer
+                Dim highlightCount As Integer
                 Dim tag As String
                 Dim invisible As String
                 Dim kesihighlight
@@ -356,20 +356,20 @@ Class KesiPrint
                 If glb_NoPrinting And glb_DravavikPrintFlag = False Then
 
 
-                    Dim nopritingFont As System.Drawing.Font
+                    Dim noPrintingFont As System.Drawing.Font
                     iTemp = 0
-                    nopritingFont = New Font("Times New Roman", 12, FontStyle.Regular, GraphicsUnit.Point)
+                    noPrintingFont = New Font("Times New Roman", 12, FontStyle.Regular, GraphicsUnit.Point)
                     Dim printstring As String
                     printstring = "Print protected document. Print protected document. Print protected document. Print protected document. Print protected document. Print protected document."
-                    e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, 10)
-                    e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, e.PageBounds.Height - 35)
-                    nopritingFont.Dispose()
+                    e.Graphics.DrawString(printstring, noPrintingFont, Brushes.LightGray, 10, 10)
+                    e.Graphics.DrawString(printstring, noPrintingFont, Brushes.LightGray, 10, e.PageBounds.Height - 35)
+                    noPrintingFont.Dispose()
 
 
                 End If
 
-                ihightlightCnt = highlights.Count
-                For i1 = 1 To ihightlightCnt
+                highlightCount = highlights.Count
+                For i1 = 1 To highlightCount
                     kesihighlight = highlights.Item(i1)
                     tag = kesihighlight.Tag
 
@@ -396,15 +396,15 @@ Class KesiPrint
 
                             Dim rect As New System.Drawing.Rectangle(x1, y1, x2, y2)
                             If l2 <> &HFFFFFFFF Then
-                                Dim ihelp As Integer
-                                ihelp = 0
+                                Dim noteFontStyle As Integer
+                                noteFontStyle = 0
                                 If glb_StickyNoteFontBold Then
-                                    ihelp = ihelp + 1
+                                    noteFontStyle = noteFontStyle + 1
                                 End If
                                 If glb_StickyNoteFontItalic Then
-                                    ihelp = ihelp + 2
+                                    noteFontStyle = noteFontStyle + 2
                                 End If
-                                Dim fnt As New Font(glb_StickyNoteFont, glb_StickyNoteFontSize, ihelp, GraphicsUnit.Point)
+                                Dim fnt As New Font(glb_StickyNoteFont, glb_StickyNoteFontSize, noteFontStyle, GraphicsUnit.Point)
                                 e.Graphics.DrawRectangle(Pens.Gray, rect)
                                 e.Graphics.FillRectangle(glb_StickyNoteBackColor, rect)
                                 Dim rectF1 As System.Drawing.Rectangle
@@ -421,15 +421,15 @@ Class KesiPrint
                                 fnt.Dispose()
                                 drawFormat.Dispose()
                             Else
-                                Dim ihelp As Integer
-                                ihelp = 0
+                                Dim noteFontStyle As Integer
+                                noteFontStyle = 0
                                 If glb_TextNoteFontBold Then
-                                    ihelp = ihelp + 1
+                                    noteFontStyle = noteFontStyle + 1
                                 End If
                                 If glb_TextNoteFontItalic Then
-                                    ihelp = ihelp + 2
+                                    noteFontStyle = noteFontStyle + 2
                                 End If
-                                Dim fnt As New Font(glb_TextNoteFont, glb_TextNoteFontSize, ihelp, GraphicsUnit.Point)
+                                Dim fnt As New Font(glb_TextNoteFont, glb_TextNoteFontSize, noteFontStyle, GraphicsUnit.Point)
 
                                 Dim drawFormat As New StringFormat
                                 drawFormat.Trimming = StringTrimming.Character
@@ -456,14 +456,14 @@ Class KesiPrint
 
             Else
                 Dim iTemp As Integer
-                Dim nopritingFont As System.Drawing.Font
+                Dim noPrintingFont As System.Drawing.Font
                 iTemp = 0
-                nopritingFont = New Font("Times New Roman", 12, FontStyle.Regular, GraphicsUnit.Point)
+                noPrintingFont = New Font("Times New Roman", 12, FontStyle.Regular, GraphicsUnit.Point)
                 Dim printstring As String
                 printstring = "No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. "
-                e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, 10)
-                e.Graphics.DrawString(printstring, nopritingFont, Brushes.LightGray, 10, e.PageBounds.Height - 35)
-                nopritingFont.Dispose()
+                e.Graphics.DrawString(printstring, noPrintingFont, Brushes.LightGray, 10, 10)
+                e.Graphics.DrawString(printstring, noPrintingFont, Brushes.LightGray, 10, e.PageBounds.Height - 35)
+                noPrintingFont.Dispose()
 
 
             End If
@@ -703,9 +703,9 @@ err_:
 
             End If
         End If
-        Dim result As String()
+        Dim pathParts As String()
 
-        result = Split(glb_FileName, System.IO.Path.DirectorySeparatorChar)
+        pathParts = Split(glb_FileName, System.IO.Path.DirectorySeparatorChar)
 
         OpeningSuccessful = False
         startUpDir = Application.StartupPath
@@ -914,8 +914,8 @@ err_:
             PrintDoc.PrintController = New System.Drawing.Printing.StandardPrintController
             PrintPreviewControl1.Document = PrintDoc
             PrintPreviewControl1.AutoZoom = True
-            PrintPreviewControl1.Document.DocumentName = result(result.Length - 1)
-            Me.Text = "Print-KES (v5.0) - [" & result(result.Length - 1) & "]"
+            PrintPreviewControl1.Document.DocumentName = pathParts(pathParts.Length - 1)
+            Me.Text = "Print-KES (v5.0) - [" & pathParts(pathParts.Length - 1) & "]"
             PrintPreviewControl1.UseAntiAlias = False
 
             ButtonPrevious.TabIndex = 2
