@@ -346,7 +346,6 @@ Class KesiPrint
 
                 Dim highlights = kesipage.Highlights
 
-                Dim iTemp As Integer
                 Dim i1 As Integer
                 Dim highlightCount As Integer
                 Dim tag As String
@@ -357,7 +356,6 @@ Class KesiPrint
 
 
                     Dim noPrintingFont As System.Drawing.Font
-                    iTemp = 0
                     noPrintingFont = New Font("Times New Roman", 12, FontStyle.Regular, GraphicsUnit.Point)
                     Dim printstring As String
                     printstring = "Print protected document. Print protected document. Print protected document. Print protected document. Print protected document. Print protected document."
@@ -380,18 +378,18 @@ Class KesiPrint
                         Dim l1, l2 As Long, l3 As Long
                         Dim result As String
                         Dim ColorInt As Long
-                        l1 = CUInt(GetLoWord(kesihighlight.TopLeft))
+                        l1 = GetLoWord(kesihighlight.TopLeft)
                         x1 = CUInt((l1 * e.PageBounds.Width) / pageImage.Width)
-                        l1 = CUInt(GetHiWord(kesihighlight.TopLeft))
+                        l1 = GetHiWord(kesihighlight.TopLeft)
                         y1 = CUInt((l1 * e.PageBounds.Height) / pageImage.Height)
 
                         l2 = kesihighlight.HeightWidth
                         l3 = kesihighlight.HeightWidth2
                         If l2 Then
                             Dim x2 As UInteger, y2 As UInteger
-                            l1 = CUInt(GetLoWord(l3))
+                            l1 = GetLoWord(l3)
                             x2 = CUInt((l1 * e.PageBounds.Width) / pageImage.Width)
-                            l1 = CUInt(GetHiWord(l3))
+                            l1 = GetHiWord(l3)
                             y2 = CUInt((l1 * e.PageBounds.Height) / pageImage.Height)
 
                             Dim rect As New System.Drawing.Rectangle(x1, y1, x2, y2)
@@ -455,9 +453,7 @@ Class KesiPrint
                 pageImage.Dispose()
 
             Else
-                Dim iTemp As Integer
                 Dim noPrintingFont As System.Drawing.Font
-                iTemp = 0
                 noPrintingFont = New Font("Times New Roman", 12, FontStyle.Regular, GraphicsUnit.Point)
                 Dim printstring As String
                 printstring = "No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. No image on page. "
@@ -599,7 +595,6 @@ err_:
 
         Me.Controls.Remove(PrintPreviewControl1)
         PrintPreviewControl1.Dispose()
-        PrintPreviewControl1 = Nothing
         PrintPreviewControl1 = New PrintPreviewControl
         PrintPreviewControl1.Name = "PrintPreviewControl1"
         PrintPreviewControl1.Dock = DockStyle.Fill
@@ -666,7 +661,7 @@ err_:
 
         Dim sTemp As String
         sTemp = Application.StartupPath
-        sTemp = sTemp.TrimEnd(New [Char]() {CType("\", [Char])})
+        sTemp = sTemp.TrimEnd("\"c)
         sTemp = sTemp & "\temp\file.kes"
         System.IO.File.Delete(sTemp)
     End Sub
@@ -709,7 +704,7 @@ err_:
 
         OpeningSuccessful = False
         startUpDir = Application.StartupPath
-        startUpDir = startUpDir.TrimEnd(New [Char]() {CType("\", [Char])})
+        startUpDir = startUpDir.TrimEnd("\"c)
         Dim okesfile As String = startUpDir + "\temp\file.kes"
 
 
